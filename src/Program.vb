@@ -1,0 +1,6 @@
+Module Program
+    Sub Main()
+        SetInitvalue()
+        Application.Run(frmMain)
+    End Sub
+End Module

@@ -1,0 +1,122 @@
+Imports System.Drawing
+Imports System.IO.Ports
+Imports SmartGen.Common
+
+''' <summary>
+''' The main window: the program's serial port settings, the live values of the 1800 and 1900
+''' blocks polled by Main_BigCycle, the language, ProgressBar and BtnCancel.
+''' </summary>
+Public Class frmMain
+    Inherits Form
+
+    Friend ReadOnly cboPort As New ComboBox()
+    Friend ReadOnly cboBaud As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList}
+    Friend ReadOnly cboParity As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList}
+    Friend ReadOnly cboStop As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList}
+    Friend ReadOnly numAddr As New NumericUpDown With {.Minimum = 1, .Maximum = 247, .Width = 50}
+    Friend ReadOnly cboLanguage As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList}
+    Friend WithEvents btnOpen As New Button With {.Text = "Open"}
+    Friend ReadOnly lstData As New ListView With {.View = View.Details, .Dock = DockStyle.Fill, .FullRowSelect = True}
+    Friend ReadOnly lblStatus As New Label With {.AutoSize = True}
+    Friend ReadOnly Commands As New FlowLayoutPanel With {.Dock = DockStyle.Top, .AutoSize = True}
+    Friend WithEvents tmrPoll As New Timer With {.Interval = 300}
+
+    Public Sub New()
+        Text = ModName
+        ClientSize = New Size(760, 480)
+        cboPort.Items.AddRange(SerialPort.GetPortNames())
+        cboPort.Width = 140
+        For Each c As Control In {cboBaud, cboParity, cboStop, cboLanguage}
+            c.Width = 80
+        Next
+        cboBaud.Items.AddRange({"2400", "4800", "9600", "19200", "38400", "57600", "115200"})
+        cboBaud.SelectedIndex = 2
+        cboParity.Items.AddRange({"None", "Odd", "Even"})
+        cboStop.Items.AddRange({"1", "2"})
+        cboLanguage.Items.AddRange({"简体中文", "繁體中文", "English"})
+        cboParity.SelectedIndex = 0
+        cboStop.SelectedIndex = 0
+        cboLanguage.SelectedIndex = Language
+        numAddr.Value = ModAddr
+        For Each c As ComboBox In {cboBaud, cboParity, cboStop}
+            AddHandler c.SelectedIndexChanged, AddressOf Settings_Changed
+        Next
+        AddHandler numAddr.ValueChanged, AddressOf Settings_Changed
+        AddHandler cboLanguage.SelectedIndexChanged, AddressOf Language_Changed
+        AddHandler BtnCancel.Click, AddressOf Cancel_Click
+
+        Dim port As New FlowLayoutPanel With {.Dock = DockStyle.Top, .AutoSize = True}
+        port.Controls.AddRange({New Label With {.Text = "Port", .AutoSize = True}, cboPort, cboBaud, cboParity, cboStop,
+                                New Label With {.Text = "Address", .AutoSize = True}, numAddr, btnOpen, cboLanguage})
+        lstData.Columns.Add("", 160)
+        lstData.Columns.Add("", 100)
+        For Each name As String In [Enum].GetNames(GetType(JianKong)).Take(JianKong.总数).Concat([Enum].GetNames(GetType(JianKong1900)).Take(JianKong1900.总数))
+            lstData.Items.Add(name).SubItems.Add("")
+        Next
+        Dim status As New FlowLayoutPanel With {.Dock = DockStyle.Bottom, .AutoSize = True}
+        BtnCancel.Text = "Cancel"
+        BtnCancel.Visible = False
+        ProgressBar.Visible = False
+        status.Controls.AddRange({lblStatus, ProgressBar, BtnCancel})
+        Controls.AddRange({lstData, Commands, port, status})
+    End Sub
+
+    Private Sub Settings_Changed(ByVal sender As Object, ByVal e As EventArgs)
+        _BaudRate = CInt(cboBaud.Text)
+        _Parity = cboParity.SelectedIndex
+        _StopBits = cboStop.SelectedIndex
+        ModAddr = numAddr.Value
+    End Sub
+
+    Private Sub Language_Changed(ByVal sender As Object, ByVal e As EventArgs)
+        Language = cboLanguage.SelectedIndex
+        ShowData()
+    End Sub
+
+    Private Sub btnOpen_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnOpen.Click
+        If COM.IsOpen Then
+            tmrPoll.Stop()
+            COM.Close()
+            ComCmd.ReadMonitorData = False
+            btnOpen.Text = "Open"
+            Return
+        End If
+        Try
+            COM.PortName = cboPort.Text
+            COM.Open()
+        Catch ex As Exception
+            debugPrint(ex.Message, False)
+            Com_Err = True
+            ShowData()
+            Return
+        End Try
+        ComCmd.ReadMonitorData = True
+        btnOpen.Text = "Close"
+        tmrPoll.Start()
+    End Sub
+
+    ''' <summary>One step of the cycle a tick; the timer waits while a step shows a message.</summary>
+    Private Sub tmrPoll_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles tmrPoll.Tick
+        tmrPoll.Stop()
+        Main_BigCycle()
+        ShowData()
+        If COM.IsOpen Then tmrPoll.Start()
+    End Sub
+
+    Friend Sub ShowData()
+        For i As Integer = 0 To JianKong.总数 - 1
+            lstData.Items(i).SubItems(1).Text = RealTimeData(i)
+        Next
+        For i As Integer = 0 To JianKong1900.总数 - 1
+            lstData.Items(JianKong.总数 + i).SubItems(1).Text = RealTimeData1900(i)
+        Next
+        lblStatus.Text = If(Com_Err, Info(info_Text.读取数据失败), ModName & " " & MonitorModel & "  V" & MonitorVersion)
+        lblStatus.ForeColor = If(Com_Err, Color.Red, Color.Black)
+    End Sub
+
+    Private Sub Cancel_Click(ByVal sender As Object, ByVal e As EventArgs)
+        ComCmd.RConfig = False
+        ComCmd.WConfig = False
+        BtnCancel.Visible = False
+    End Sub
+End Class
