@@ -19,6 +19,7 @@ Public Class frmMain
     Friend ReadOnly lstData As New ListView With {.View = View.Details, .Dock = DockStyle.Fill, .FullRowSelect = True}
     Friend ReadOnly lblStatus As New Label With {.AutoSize = True}
     Friend ReadOnly Commands As New FlowLayoutPanel With {.Dock = DockStyle.Top, .AutoSize = True}
+    Friend WithEvents btnConfig As New Button With {.Text = "Config"}
     Friend WithEvents tmrPoll As New Timer With {.Interval = 300}
 
     Public Sub New()
@@ -53,6 +54,7 @@ Public Class frmMain
         For Each name As String In [Enum].GetNames(GetType(JianKong)).Take(JianKong.总数).Concat([Enum].GetNames(GetType(JianKong1900)).Take(JianKong1900.总数))
             lstData.Items.Add(name).SubItems.Add("")
         Next
+        Commands.Controls.Add(btnConfig)
         Dim status As New FlowLayoutPanel With {.Dock = DockStyle.Bottom, .AutoSize = True}
         BtnCancel.Text = "Cancel"
         BtnCancel.Visible = False
@@ -112,6 +114,10 @@ Public Class frmMain
         Next
         lblStatus.Text = If(Com_Err, Info(info_Text.读取数据失败), ModName & " " & MonitorModel & "  V" & MonitorVersion)
         lblStatus.ForeColor = If(Com_Err, Color.Red, Color.Black)
+    End Sub
+
+    Private Sub btnConfig_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnConfig.Click
+        fr.Show()
     End Sub
 
     Private Sub Cancel_Click(ByVal sender As Object, ByVal e As EventArgs)

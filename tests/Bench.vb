@@ -24,6 +24,7 @@ Friend Module Bench
                 Thread.Sleep(50)
             Loop
             SetInitvalue()
+            fr = New frmConfig()
         End If
         Device.Load(Lines)
         SyncLock Device.Log
