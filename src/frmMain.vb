@@ -10,11 +10,18 @@ Public Class frmMain
     Inherits Form
 
     Friend ReadOnly cboPort As New ComboBox()
-    Friend ReadOnly cboBaud As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList}
-    Friend ReadOnly cboParity As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList}
-    Friend ReadOnly cboStop As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList}
+    Private Shared ReadOnly Rates() As String = {"2400", "4800", "9600", "19200", "38400", "57600", "115200"}
+    Friend ReadOnly cboBaud As ComboBox = List(Rates)
+    Friend ReadOnly cboParity As ComboBox = List("None", "Odd", "Even")
+    Friend ReadOnly cboStop As ComboBox = List("1", "2")
     Friend ReadOnly numAddr As New NumericUpDown With {.Minimum = 1, .Maximum = 247, .Width = 50}
-    Friend ReadOnly cboLanguage As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList}
+    Friend ReadOnly cboLanguage As ComboBox = List("简体中文", "繁體中文", "English")
+    ' The module's own settings, broadcast by Main_BigCycle; codes are list positions.
+    Friend ReadOnly numNewAddr As New NumericUpDown With {.Minimum = 1, .Maximum = 247, .Width = 50}
+    Friend ReadOnly cboNewBaud As ComboBox = List(Rates)
+    Friend ReadOnly cboNewParity As ComboBox = List("None", "Odd", "Even")
+    Friend ReadOnly cboNewStop As ComboBox = List("1", "2")
+    Friend WithEvents btnSetModule As New Button With {.Text = "Set module", .AutoSize = True}
     Friend WithEvents btnOpen As New Button With {.Text = "Open"}
     Friend ReadOnly lstData As New ListView With {.View = View.Details, .Dock = DockStyle.Fill, .FullRowSelect = True}
     Friend ReadOnly lblStatus As New Label With {.AutoSize = True}
@@ -27,16 +34,8 @@ Public Class frmMain
         ClientSize = New Size(760, 480)
         cboPort.Items.AddRange(SerialPort.GetPortNames())
         cboPort.Width = 140
-        For Each c As Control In {cboBaud, cboParity, cboStop, cboLanguage}
-            c.Width = 80
-        Next
-        cboBaud.Items.AddRange({"2400", "4800", "9600", "19200", "38400", "57600", "115200"})
         cboBaud.SelectedIndex = 2
-        cboParity.Items.AddRange({"None", "Odd", "Even"})
-        cboStop.Items.AddRange({"1", "2"})
-        cboLanguage.Items.AddRange({"简体中文", "繁體中文", "English"})
-        cboParity.SelectedIndex = 0
-        cboStop.SelectedIndex = 0
+        cboNewBaud.SelectedIndex = 2
         cboLanguage.SelectedIndex = Language
         numAddr.Value = ModAddr
         For Each c As ComboBox In {cboBaud, cboParity, cboStop}
@@ -55,12 +54,33 @@ Public Class frmMain
             lstData.Items.Add(name).SubItems.Add("")
         Next
         Commands.Controls.Add(btnConfig)
+        For n As Integer = 1 To 5
+            Dim output As Integer = n
+            Dim button As New Button With {.Text = [Enum].GetName(GetType(JianKong1900), JianKong1900.输出口1状态 + n - 1).Replace("状态", ""), .AutoSize = True}
+            AddHandler button.Click, Sub() ComCmd.RemoteControl = output
+            Commands.Controls.Add(button)
+        Next
+        Commands.Controls.AddRange({New Label With {.Text = "Module", .AutoSize = True}, numNewAddr, cboNewBaud, cboNewParity, cboNewStop, btnSetModule})
         Dim status As New FlowLayoutPanel With {.Dock = DockStyle.Bottom, .AutoSize = True}
         BtnCancel.Text = "Cancel"
         BtnCancel.Visible = False
         ProgressBar.Visible = False
         status.Controls.AddRange({lblStatus, ProgressBar, BtnCancel})
         Controls.AddRange({lstData, Commands, port, status})
+    End Sub
+
+    Private Shared Function List(ByVal ParamArray Items() As String) As ComboBox
+        Dim c As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList, .Width = 80}
+        c.Items.AddRange(Items)
+        c.SelectedIndex = 0
+        Return c
+    End Function
+
+    Private Sub btnSetModule_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnSetModule.Click
+        WriteModaddr = numNewAddr.Value
+        WriteBaudRate = cboNewBaud.SelectedIndex
+        WritePartial = cboNewParity.SelectedIndex
+        WriteStopBit = cboNewStop.SelectedIndex
     End Sub
 
     Private Sub Settings_Changed(ByVal sender As Object, ByVal e As EventArgs)
