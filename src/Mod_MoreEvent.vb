@@ -98,7 +98,7 @@ Module Mod_MoreEvent
                     ReadMoreEventlog_Big = False
                     Exit Function
                 End If
-                ProgressBar.Value = 40 + 10 * (i + 1)
+                ProgressBar.Value = 40 + 50 * (i + 1) \ EventLogNum
                 TempData = InData(0)
                 ' The high byte selects the table (0 start/stop, 1 shutdown) and the low byte is
                 ' the index into it. For example, &H0103 gives ShutDown_*_real entry 3. Any other

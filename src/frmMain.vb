@@ -27,6 +27,7 @@ Public Class frmMain
     Friend ReadOnly lblStatus As New Label With {.AutoSize = True}
     Friend ReadOnly Commands As New FlowLayoutPanel With {.Dock = DockStyle.Top, .AutoSize = True}
     Friend WithEvents btnConfig As New Button With {.Text = "Config"}
+    Friend WithEvents btnEvents As New Button With {.Text = "Event log"}
     Friend WithEvents tmrPoll As New Timer With {.Interval = 300}
 
     Public Sub New()
@@ -53,7 +54,7 @@ Public Class frmMain
         For Each name As String In [Enum].GetNames(GetType(JianKong)).Take(JianKong.总数).Concat([Enum].GetNames(GetType(JianKong1900)).Take(JianKong1900.总数))
             lstData.Items.Add(name).SubItems.Add("")
         Next
-        Commands.Controls.Add(btnConfig)
+        Commands.Controls.AddRange({btnConfig, btnEvents})
         For n As Integer = 1 To 5
             Dim output As Integer = n
             Dim button As New Button With {.Text = [Enum].GetName(GetType(JianKong1900), JianKong1900.输出口1状态 + n - 1).Replace("状态", ""), .AutoSize = True}
@@ -138,6 +139,10 @@ Public Class frmMain
 
     Private Sub btnConfig_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnConfig.Click
         fr.Show()
+    End Sub
+
+    Private Sub btnEvents_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnEvents.Click
+        Call New frmMoreEvent().Show()
     End Sub
 
     Private Sub Cancel_Click(ByVal sender As Object, ByVal e As EventArgs)
