@@ -18,7 +18,7 @@ Friend Module Bench
     Friend Sub Start(ParamArray Lines() As String)
         If Socat Is Nothing Then
             IO.Directory.CreateDirectory(Folder)
-            Socat = Process.Start("socat", "pty,raw,echo=0,link=" & ModulePath & " pty,raw,echo=0,link=" & PortPath)
+            Socat = Process.Start(New ProcessStartInfo("socat", "pty,raw,echo=0,link=" & ModulePath & " pty,raw,echo=0,link=" & PortPath) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True})
             AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() Socat.Kill()
             Do Until IO.File.Exists(PortPath)
                 Thread.Sleep(50)
