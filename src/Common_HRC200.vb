@@ -14,7 +14,7 @@ Namespace Global.SmartGen.Common
         Public _StopBits As Integer = 0
         Public ModAddr As Byte = 1
         ''' <summary>Milliseconds a reply may take.</summary>
-        Public ComTimeout As Integer = 500
+        Private Const ComTimeout As Integer = 500
 
         Public Structure _ComCmd
             Public RConfig As Boolean
