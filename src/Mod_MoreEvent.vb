@@ -176,16 +176,16 @@ Module Mod_MoreEvent
                 MoreEventRecord_Small(i).加载 = Format(IIf(InData(tempDataIndex + enum_MoreEventRecord_Small.加载) <> &HFFFF, InData(tempDataIndex + enum_MoreEventRecord_Small.加载), 0), "0")
 
 
-                ' A raw &H7FFF or &H7FFE becomes 0.
-                MoreEventRecord_Small(i).转速 = IIf(InData(tempDataIndex + enum_MoreEventRecord_Small.转速) = &H7FFF Or InData(tempDataIndex + enum_MoreEventRecord_Small.转速) = &H7FFE, 0, InData(tempDataIndex + enum_MoreEventRecord_Small.转速))
+                ' A raw &H7FFF, &H7FFE or &HFFFF becomes 0.
+                MoreEventRecord_Small(i).转速 = IIf(InData(tempDataIndex + enum_MoreEventRecord_Small.转速) = &H7FFF Or InData(tempDataIndex + enum_MoreEventRecord_Small.转速) = &H7FFE Or InData(tempDataIndex + enum_MoreEventRecord_Small.转速) = &HFFFF, 0, InData(tempDataIndex + enum_MoreEventRecord_Small.转速))
 
-                MoreEventRecord_Small(i).水温 = Format(IIf(InData(tempDataIndex + enum_MoreEventRecord_Small.水温) = &H7FFF Or InData(tempDataIndex + enum_MoreEventRecord_Small.水温) = &H7FFE, 0, Cint16(InData(tempDataIndex + enum_MoreEventRecord_Small.水温)) / 1), "0")
-                MoreEventRecord_Small(i).排压 = IIf(InData(tempDataIndex + enum_MoreEventRecord_Small.排压) = &H7FFF Or InData(tempDataIndex + enum_MoreEventRecord_Small.排压) = &H7FFE, 0, InData(tempDataIndex + enum_MoreEventRecord_Small.排压))
-                MoreEventRecord_Small(i).排温 = Format(IIf(InData(tempDataIndex + enum_MoreEventRecord_Small.排温) = &H7FFF Or InData(tempDataIndex + enum_MoreEventRecord_Small.排温) = &H7FFE, 0, Cint16(InData(tempDataIndex + enum_MoreEventRecord_Small.排温)) / 1), "0")
-                MoreEventRecord_Small(i).油压 = IIf(InData(tempDataIndex + enum_MoreEventRecord_Small.油压) = &H7FFF Or InData(tempDataIndex + enum_MoreEventRecord_Small.油压) = &H7FFE, 0, InData(tempDataIndex + enum_MoreEventRecord_Small.油压))
-                MoreEventRecord_Small(i).燃油位 = IIf(InData(tempDataIndex + enum_MoreEventRecord_Small.燃油位) = &H7FFF Or InData(tempDataIndex + enum_MoreEventRecord_Small.燃油位) = &H7FFE, 0, InData(tempDataIndex + enum_MoreEventRecord_Small.燃油位))
-                MoreEventRecord_Small(i).电池 = Format(IIf(InData(tempDataIndex + enum_MoreEventRecord_Small.电池) = &H7FFF Or InData(tempDataIndex + enum_MoreEventRecord_Small.电池) = &H7FFE, 0, InData(tempDataIndex + enum_MoreEventRecord_Small.电池)) / 10, "0.0")
-                MoreEventRecord_Small(i).加载 = Format(IIf(InData(tempDataIndex + enum_MoreEventRecord_Small.加载) = &H7FFF Or InData(tempDataIndex + enum_MoreEventRecord_Small.加载) = &H7FFE, 0, InData(tempDataIndex + enum_MoreEventRecord_Small.加载)), "0")
+                MoreEventRecord_Small(i).水温 = Format(IIf(InData(tempDataIndex + enum_MoreEventRecord_Small.水温) = &H7FFF Or InData(tempDataIndex + enum_MoreEventRecord_Small.水温) = &H7FFE Or InData(tempDataIndex + enum_MoreEventRecord_Small.水温) = &HFFFF, 0, Cint16(InData(tempDataIndex + enum_MoreEventRecord_Small.水温)) / 1), "0")
+                MoreEventRecord_Small(i).排压 = IIf(InData(tempDataIndex + enum_MoreEventRecord_Small.排压) = &H7FFF Or InData(tempDataIndex + enum_MoreEventRecord_Small.排压) = &H7FFE Or InData(tempDataIndex + enum_MoreEventRecord_Small.排压) = &HFFFF, 0, InData(tempDataIndex + enum_MoreEventRecord_Small.排压))
+                MoreEventRecord_Small(i).排温 = Format(IIf(InData(tempDataIndex + enum_MoreEventRecord_Small.排温) = &H7FFF Or InData(tempDataIndex + enum_MoreEventRecord_Small.排温) = &H7FFE Or InData(tempDataIndex + enum_MoreEventRecord_Small.排温) = &HFFFF, 0, Cint16(InData(tempDataIndex + enum_MoreEventRecord_Small.排温)) / 1), "0")
+                MoreEventRecord_Small(i).油压 = IIf(InData(tempDataIndex + enum_MoreEventRecord_Small.油压) = &H7FFF Or InData(tempDataIndex + enum_MoreEventRecord_Small.油压) = &H7FFE Or InData(tempDataIndex + enum_MoreEventRecord_Small.油压) = &HFFFF, 0, InData(tempDataIndex + enum_MoreEventRecord_Small.油压))
+                MoreEventRecord_Small(i).燃油位 = IIf(InData(tempDataIndex + enum_MoreEventRecord_Small.燃油位) = &H7FFF Or InData(tempDataIndex + enum_MoreEventRecord_Small.燃油位) = &H7FFE Or InData(tempDataIndex + enum_MoreEventRecord_Small.燃油位) = &HFFFF, 0, InData(tempDataIndex + enum_MoreEventRecord_Small.燃油位))
+                MoreEventRecord_Small(i).电池 = Format(IIf(InData(tempDataIndex + enum_MoreEventRecord_Small.电池) = &H7FFF Or InData(tempDataIndex + enum_MoreEventRecord_Small.电池) = &H7FFE Or InData(tempDataIndex + enum_MoreEventRecord_Small.电池) = &HFFFF, 0, InData(tempDataIndex + enum_MoreEventRecord_Small.电池)) / 10, "0.0")
+                MoreEventRecord_Small(i).加载 = Format(IIf(InData(tempDataIndex + enum_MoreEventRecord_Small.加载) = &H7FFF Or InData(tempDataIndex + enum_MoreEventRecord_Small.加载) = &H7FFE Or InData(tempDataIndex + enum_MoreEventRecord_Small.加载) = &HFFFF, 0, InData(tempDataIndex + enum_MoreEventRecord_Small.加载)), "0")
             Next
             ProgressBar.Value = 100
             ReadMoreEventlog_Small = True

@@ -17,6 +17,7 @@ Public Class EventLogTests
     <Fact>
     Public Sub Window_lists_shows_samples_and_clears()
         Start("30000 3 0", "30002 0x0003 0x0C1A 0x090F 0x051E", "30006 1500 0xFFF6 200 0x7FFF 0x7FFE 80 125 50",
+              "30017 0xFFFF 0xFFFF 0xFFFF 0xFFFF 0xFFFF 0xFFFF 0xFFFF 0xFFFF",
               "30666 0x0106 0x0C1A 0x0A0F", "31330 0x0200 0x0B19 0x1703 0x3B3B")
         Language = 2
         Using f As New frmMoreEvent()
@@ -27,6 +28,7 @@ Public Class EventLogTests
             f.lstEvents.Items(2).Selected = True
             Assert.Equal(60, f.lstSamples.Items.Count)
             Assert.Equal({"1500", "-10", "200", "0", "0", "80", "12.5", "50"}, f.lstSamples.Items(0).SubItems.Cast(Of ListViewItem.ListViewSubItem).Select(Function(s) s.Text))
+            Assert.Equal({"0", "0", "0", "0", "0", "0", "0.0", "0"}, f.lstSamples.Items(1).SubItems.Cast(Of ListViewItem.ListViewSubItem).Select(Function(s) s.Text))
             Assert.Equal("Battery", f.lstSamples.Columns(6).Text)
             f.btnClear.PerformClick()
             Thread.Sleep(100)
