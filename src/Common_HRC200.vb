@@ -42,7 +42,7 @@ Namespace Global.SmartGen.Common
         ''' <summary>0 simplified Chinese, 1 traditional Chinese, 2 English.</summary>
         Public Language As Integer = 0
 
-        Public Sub SetMmonitorName(ByVal Code As UInt16)
+        Public Sub SetMonitorName(ByVal Code As UInt16)
             MonitorModel = Code
         End Sub
 

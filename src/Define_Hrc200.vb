@@ -20,7 +20,7 @@ Module Define_HRC200
     Public JZFFFFEnable As Boolean = False
     Public WriteModaddr As Byte = 0
     Public WriteBaudRate As Short = -1
-    Public WritePartial As Short = -1
+    Public WriteParity As Short = -1
     Public WriteStopBit As Short = -1
     Public PressureUnit As Pressure_Unit = Pressure_Unit.kPa
     Public Structure ZK
@@ -158,6 +158,6 @@ Module Define_HRC200
     End Structure
 #End Region
 
- Public RemoteContorlFlag As Byte  = 1
+ Public RemoteControlFlag As Byte  = 1
  
 End Module

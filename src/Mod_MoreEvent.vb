@@ -67,10 +67,10 @@ Module Mod_MoreEvent
     Public Function ReadMoreEventlog_Big() As Boolean
         ' Registers per record: 4 header registers plus 60 samples × 11 registers = 664. This
         ' matches the read in ReadMoreEventlog_Small.
-        Dim EventNum As Integer = 664
+        Dim RecordSize As Integer = 664
         Dim EventLogNum, Event_FirstNum As Short
         Dim StartAddr As Integer
-        Dim TempData, DateDM, YearMonth As UInt16
+        Dim TempData, EventGroup, EventIndex As UInt16
         Try
             ProgressBar.Value = 20
             ' Function 3 reads 2 registers here: the record count, then the ordering index.
@@ -91,7 +91,7 @@ Module Mod_MoreEvent
             End If
             For i As Short = 0 To EventLogNum - 1
                 ' Record i starts at 30002 + 664 × i. For example, i = 2 gives 31330.
-                StartAddr = MoreEventAddr + 2 + (EventNum * i)
+                StartAddr = MoreEventAddr + 2 + (RecordSize * i)
                 ' Only the 4 header registers are read here. ReadMoreEventlog_Small reads the
                 ' samples later, from the address saved below.
                 If Not ReadWriteData(ModAddr, 3, StartAddr, 4, 0, -1, 100) Then
@@ -103,14 +103,14 @@ Module Mod_MoreEvent
                 ' The high byte selects the table (0 start/stop, 1 shutdown) and the low byte is
                 ' the index into it. For example, &H0103 gives ShutDown_*_real entry 3. Any other
                 ' high byte leaves a blank type.
-                DateDM = TempData >> 8 '高八位
-                YearMonth = TempData Mod 256 '低八位
-                Select Case DateDM
+                EventGroup = TempData >> 8 '高八位
+                EventIndex = TempData Mod 256 '低八位
+                Select Case EventGroup
                     Case 0 '开关机
 
-                       MoreEventRecord_Big(i).EventType = GetDisplayStr(MoreEvent_C, MoreEvent_TW, MoreEvent_E, YearMonth)
+                       MoreEventRecord_Big(i).EventType = GetDisplayStr(MoreEvent_C, MoreEvent_TW, MoreEvent_E, EventIndex)
                     Case 1 '关机
-                        MoreEventRecord_Big(i).EventType = GetDisplayStr(ShutDown_C_real, ShutDown_TW_real, ShutDown_E_real, YearMonth)
+                        MoreEventRecord_Big(i).EventType = GetDisplayStr(ShutDown_C_real, ShutDown_TW_real, ShutDown_E_real, EventIndex)
                     Case Else
                         MoreEventRecord_Big(i).EventType = " "
                 End Select
@@ -151,11 +151,11 @@ Module Mod_MoreEvent
     ''' after its 4 header registers are read in one request.
     ''' </summary>
     Public Function ReadMoreEventlog_Small(ByVal startAddr As UInt32) As Boolean
-        Dim Num As Integer = 11
+        Dim SampleSize As Integer = 11
         Dim i As Short
         Dim tempDataIndex As Integer
         Try
-            If Not ReadWriteData(ModAddr, 3, startAddr + 4, Num * 60, 0, 0, 90) Then
+            If Not ReadWriteData(ModAddr, 3, startAddr + 4, SampleSize * 60, 0, 0, 90) Then
                 ReadMoreEventlog_Small = False
                 Exit Function
             End If
@@ -163,7 +163,7 @@ Module Mod_MoreEvent
             For i = 0 To 59
                 ' Sample i starts at i × 11 in InData. Each field sits at its enum offset, and the
                 ' last 3 registers are reserved.
-                tempDataIndex = i * Num
+                tempDataIndex = i * SampleSize
                 ' A raw &HFFFF becomes 0.
                 MoreEventRecord_Small(i).转速 = IIf(InData(tempDataIndex + enum_MoreEventRecord_Small.转速) <> &HFFFF, InData(tempDataIndex + enum_MoreEventRecord_Small.转速), 0)
                 MoreEventRecord_Small(i).水温 = IIf(InData(tempDataIndex + enum_MoreEventRecord_Small.水温) <> &HFFFF, Cint16(InData(tempDataIndex + enum_MoreEventRecord_Small.水温)) / 1, 0)

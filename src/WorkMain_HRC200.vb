@@ -73,12 +73,12 @@ Module WorkMain_HRC200
                         WriteBaudRate = -1
                     End If
                 End If
-                If WritePartial >= 0 Then
-                    If Common_HRC200.ReadWriteData(0, 6, Addr_Config_Module + 3, CUShort(WritePartial), 0, -1, 100) = True Then
+                If WriteParity >= 0 Then
+                    If Common_HRC200.ReadWriteData(0, 6, Addr_Config_Module + 3, CUShort(WriteParity), 0, -1, 100) = True Then
                         WorkNum = 0
-                        WritePartial = -1
+                        WriteParity = -1
                     Else
-                        WritePartial = -1
+                        WriteParity = -1
                     End If
                 End If
 
@@ -104,7 +104,7 @@ Module WorkMain_HRC200
                         For i = 0 To 6
                             RealTimeData1900(i) = InData(i)
                         Next i
-                        SetMmonitorName(RealTimeData(0))
+                        SetMonitorName(RealTimeData(0))
                         MonitorVersion = RealTimeData(1)
                         If ComCmd.ReadMonitorData = False Then
                             Exit Select
@@ -158,15 +158,15 @@ Module WorkMain_HRC200
                 ' picks the other message text.
                 If comFlag = 1 Or comFlag = 3 Then
                     MsgBox(Common_HRC200.Info(IIf(comFlag = 3, info_Text.遥调遥控不使能, info_Text.遥控不使能)), vbInformation, Common_HRC200.Info(info_Text.提示))
-                    RemoteContorlFlag = 1
+                    RemoteControlFlag = 1
                     ComCmd.RemoteControl = 0
                     Exit Select
                 End If
 
                 'control switch
-                If RemoteContorlFlag = 0 Then
+                If RemoteControlFlag = 0 Then
                     ' The coil number is RemoteControl - 1, since 0 means no command. The value 0
-                    ' is written only while RemoteContorlFlag is 0. This case only ever sets the
+                    ' is written only while RemoteControlFlag is 0. This case only ever sets the
                     ' flag to 1, so later commands write 65280 (0xFF00).
                     If Common_HRC200.ReadWriteData(ModAddr, 5, CUShort(ComCmd.RemoteControl - 1), 0, 0, -1, 100) = False Then
                         ' RemoteControl is left set here, but the reset in Case 1 clears it, so
@@ -182,7 +182,7 @@ Module WorkMain_HRC200
                     End If
                 End If
 
-                RemoteContorlFlag = 1
+                RemoteControlFlag = 1
                 ComCmd.RemoteControl = 0
             Case 5
                 If ComCmd.RConfig = False Then Exit Select

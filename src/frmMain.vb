@@ -80,7 +80,7 @@ Public Class frmMain
     Private Sub btnSetModule_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnSetModule.Click
         WriteModaddr = numNewAddr.Value
         WriteBaudRate = cboNewBaud.SelectedIndex
-        WritePartial = cboNewParity.SelectedIndex
+        WriteParity = cboNewParity.SelectedIndex
         WriteStopBit = cboNewStop.SelectedIndex
     End Sub
 
