@@ -94,7 +94,7 @@ Module Mod_MoreEvent
                 StartAddr = MoreEventAddr + 2 + (RecordSize * i)
                 ' Only the 4 header registers are read here. ReadMoreEventlog_Small reads the
                 ' samples later, from the address saved below.
-                If Not ReadWriteData(ModAddr, 3, StartAddr, 4, 0, -1, 100) Then
+                If Not ReadWriteData(ModAddr, 3, StartAddr, enum_MoreEventRecord_Big.总数, 0, -1, 100) Then
                     ReadMoreEventlog_Big = False
                     Exit Function
                 End If
@@ -151,11 +151,11 @@ Module Mod_MoreEvent
     ''' after its 4 header registers are read in one request.
     ''' </summary>
     Public Function ReadMoreEventlog_Small(ByVal startAddr As UInt32) As Boolean
-        Dim SampleSize As Integer = 11
+        Dim SampleSize As Integer = enum_MoreEventRecord_Small.总数
         Dim i As Short
         Dim tempDataIndex As Integer
         Try
-            If Not ReadWriteData(ModAddr, 3, startAddr + 4, SampleSize * 60, 0, 0, 90) Then
+            If Not ReadWriteData(ModAddr, 3, startAddr + enum_MoreEventRecord_Big.总数, SampleSize * 60, 0, 0, 90) Then
                 ReadMoreEventlog_Small = False
                 Exit Function
             End If

@@ -56,7 +56,7 @@ Module WorkMain_HRC200
                 ' Module settings go to address 0, not ModAddr. Register offsets are +0 address,
                 ' +1 baud rate, +2 stop bits and +3 parity.
                 If WriteModaddr > 0 Then
-                    If Common_HRC200.ReadWriteData(0, 6, Addr_Config_Module + 0, WriteModaddr, 0, -1, 100) = True Then
+                    If Common_HRC200.ReadWriteData(0, 6, Addr_Config_Module + Config_Module.模块地址, WriteModaddr, 0, -1, 100) = True Then
                         WorkNum = 0
                         WriteModaddr = 0
                     Else
@@ -66,7 +66,7 @@ Module WorkMain_HRC200
                     End If
                 End If
                 If WriteBaudRate >= 0 Then
-                    If Common_HRC200.ReadWriteData(0, 6, Addr_Config_Module + 1, CUShort(WriteBaudRate), 0, -1, 100) = True Then
+                    If Common_HRC200.ReadWriteData(0, 6, Addr_Config_Module + Config_Module.波特率, CUShort(WriteBaudRate), 0, -1, 100) = True Then
                         WorkNum = 0
                         WriteBaudRate = -1
                     Else
@@ -74,7 +74,7 @@ Module WorkMain_HRC200
                     End If
                 End If
                 If WriteParity >= 0 Then
-                    If Common_HRC200.ReadWriteData(0, 6, Addr_Config_Module + 3, CUShort(WriteParity), 0, -1, 100) = True Then
+                    If Common_HRC200.ReadWriteData(0, 6, Addr_Config_Module + Config_Module.奇偶校验位, CUShort(WriteParity), 0, -1, 100) = True Then
                         WorkNum = 0
                         WriteParity = -1
                     Else
@@ -83,7 +83,7 @@ Module WorkMain_HRC200
                 End If
 
                 If WriteStopBit >= 0 Then
-                    If Common_HRC200.ReadWriteData(0, 6, Addr_Config_Module + 2, CUShort(WriteStopBit), 0, -1, 100) = True Then
+                    If Common_HRC200.ReadWriteData(0, 6, Addr_Config_Module + Config_Module.停止位, CUShort(WriteStopBit), 0, -1, 100) = True Then
                         WorkNum = 0
                         WriteStopBit = -1
                     Else
@@ -92,16 +92,16 @@ Module WorkMain_HRC200
                 End If
                 ' Live data is 6 registers from JianKongAddr1800, then 7 from JianKongAddr1900.
                 ' Each block is copied out before the next read fills InData again.
-                If Common_HRC200.ReadWriteData(ModAddr, 3, JianKongAddr1800, 6, 0, -1, 100) = False Then
+                If Common_HRC200.ReadWriteData(ModAddr, 3, JianKongAddr1800, JianKong.总数, 0, -1, 100) = False Then
                     WorkNum = 0
                 Else
-                    For i = 0 To 5
+                    For i = 0 To JianKong.总数 - 1
                         RealTimeData(i) = InData(i)
                     Next i
-                    If Common_HRC200.ReadWriteData(ModAddr, 3, JianKongAddr1900, 7, 0, -1, 100) = False Then
+                    If Common_HRC200.ReadWriteData(ModAddr, 3, JianKongAddr1900, JianKong1900.总数, 0, -1, 100) = False Then
                         WorkNum = 0
                     Else
-                        For i = 0 To 6
+                        For i = 0 To JianKong1900.总数 - 1
                             RealTimeData1900(i) = InData(i)
                         Next i
                         SetMonitorName(RealTimeData(0))
