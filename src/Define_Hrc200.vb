@@ -42,10 +42,7 @@ Module Define_HRC200
          Public Const MainotherString_Addr As ULong = 134266880
 
         Public Const Chinese_Addr As ULong = 134465536
-        ''' <summary>
-        ''' This evaluates to 20000.
-        ''' </summary>
-        Public Const ChineseUcode_Addr As ULong = 10000 + 10000
+        Public Const ChineseUcode_Addr As ULong = 20000
         Public Const Other_Addr As ULong = 134473728
 
         Public Shared WriteChinese As Boolean

@@ -117,8 +117,8 @@ Module Mod_MoreEvent
                 ' Byte layout: InData(1) low is the two-digit year and high is the month.
                 ' InData(2) low is the day and high is the hour. InData(3) low is the minute and
                 ' high is the second. The year gets a "20" prefix.
-                MoreEventRecord_Big(i).EventDate = "20" + Right(Format(InData(1) Mod 256, "00"), 2) + "-" + Right(Format(CUShort(InData(1) >> 8), "00"), 2) + "-" + Right(Format(InData(2) Mod 256, "00"), 2)
-                MoreEventRecord_Big(i).EventTime = Format(CUShort(InData(2) >> 8), "00") + ":" + Format(InData(3) Mod 256, "00") + ":" + Format(CUShort(InData(3) >> 8), "00")
+                MoreEventRecord_Big(i).EventDate = "20" + Right(Format(InData(1) Mod 256, "00"), 2) + "-" + Right(Format(InData(1) >> 8, "00"), 2) + "-" + Right(Format(InData(2) Mod 256, "00"), 2)
+                MoreEventRecord_Big(i).EventTime = Format(InData(2) >> 8, "00") + ":" + Format(InData(3) Mod 256, "00") + ":" + Format(InData(3) >> 8, "00")
                 ' Kept so the sample read can skip this record's 4 header registers.
                 MoreEventRecord_Big(i).MoreEvent_SmallAddr = StartAddr
             Next
@@ -166,9 +166,9 @@ Module Mod_MoreEvent
                 tempDataIndex = i * SampleSize
                 ' A raw &HFFFF becomes 0.
                 MoreEventRecord_Small(i).转速 = IIf(InData(tempDataIndex + enum_MoreEventRecord_Small.转速) <> &HFFFF, InData(tempDataIndex + enum_MoreEventRecord_Small.转速), 0)
-                MoreEventRecord_Small(i).水温 = IIf(InData(tempDataIndex + enum_MoreEventRecord_Small.水温) <> &HFFFF, Cint16(InData(tempDataIndex + enum_MoreEventRecord_Small.水温)) / 1, 0)
+                MoreEventRecord_Small(i).水温 = IIf(InData(tempDataIndex + enum_MoreEventRecord_Small.水温) <> &HFFFF, Cint16(InData(tempDataIndex + enum_MoreEventRecord_Small.水温)), 0)
                 MoreEventRecord_Small(i).排压 = IIf(InData(tempDataIndex + enum_MoreEventRecord_Small.排压) <> &HFFFF, InData(tempDataIndex + enum_MoreEventRecord_Small.排压), 0)
-                MoreEventRecord_Small(i).排温 = IIf(InData(tempDataIndex + enum_MoreEventRecord_Small.排温) <> &HFFFF, Cint16(InData(tempDataIndex + enum_MoreEventRecord_Small.排温)) / 1, 0)
+                MoreEventRecord_Small(i).排温 = IIf(InData(tempDataIndex + enum_MoreEventRecord_Small.排温) <> &HFFFF, Cint16(InData(tempDataIndex + enum_MoreEventRecord_Small.排温)), 0)
                 MoreEventRecord_Small(i).油压 = IIf(InData(tempDataIndex + enum_MoreEventRecord_Small.油压) <> &HFFFF, InData(tempDataIndex + enum_MoreEventRecord_Small.油压), 0)
                 MoreEventRecord_Small(i).燃油位 = IIf(InData(tempDataIndex + enum_MoreEventRecord_Small.燃油位) <> &HFFFF, InData(tempDataIndex + enum_MoreEventRecord_Small.燃油位), 0)
                 ' The battery value is in tenths, so a raw 125 shows as "12.5".
@@ -179,9 +179,9 @@ Module Mod_MoreEvent
                 ' A raw &H7FFF, &H7FFE or &HFFFF becomes 0.
                 MoreEventRecord_Small(i).转速 = IIf(InData(tempDataIndex + enum_MoreEventRecord_Small.转速) = &H7FFF Or InData(tempDataIndex + enum_MoreEventRecord_Small.转速) = &H7FFE Or InData(tempDataIndex + enum_MoreEventRecord_Small.转速) = &HFFFF, 0, InData(tempDataIndex + enum_MoreEventRecord_Small.转速))
 
-                MoreEventRecord_Small(i).水温 = Format(IIf(InData(tempDataIndex + enum_MoreEventRecord_Small.水温) = &H7FFF Or InData(tempDataIndex + enum_MoreEventRecord_Small.水温) = &H7FFE Or InData(tempDataIndex + enum_MoreEventRecord_Small.水温) = &HFFFF, 0, Cint16(InData(tempDataIndex + enum_MoreEventRecord_Small.水温)) / 1), "0")
+                MoreEventRecord_Small(i).水温 = Format(IIf(InData(tempDataIndex + enum_MoreEventRecord_Small.水温) = &H7FFF Or InData(tempDataIndex + enum_MoreEventRecord_Small.水温) = &H7FFE Or InData(tempDataIndex + enum_MoreEventRecord_Small.水温) = &HFFFF, 0, Cint16(InData(tempDataIndex + enum_MoreEventRecord_Small.水温))), "0")
                 MoreEventRecord_Small(i).排压 = IIf(InData(tempDataIndex + enum_MoreEventRecord_Small.排压) = &H7FFF Or InData(tempDataIndex + enum_MoreEventRecord_Small.排压) = &H7FFE Or InData(tempDataIndex + enum_MoreEventRecord_Small.排压) = &HFFFF, 0, InData(tempDataIndex + enum_MoreEventRecord_Small.排压))
-                MoreEventRecord_Small(i).排温 = Format(IIf(InData(tempDataIndex + enum_MoreEventRecord_Small.排温) = &H7FFF Or InData(tempDataIndex + enum_MoreEventRecord_Small.排温) = &H7FFE Or InData(tempDataIndex + enum_MoreEventRecord_Small.排温) = &HFFFF, 0, Cint16(InData(tempDataIndex + enum_MoreEventRecord_Small.排温)) / 1), "0")
+                MoreEventRecord_Small(i).排温 = Format(IIf(InData(tempDataIndex + enum_MoreEventRecord_Small.排温) = &H7FFF Or InData(tempDataIndex + enum_MoreEventRecord_Small.排温) = &H7FFE Or InData(tempDataIndex + enum_MoreEventRecord_Small.排温) = &HFFFF, 0, Cint16(InData(tempDataIndex + enum_MoreEventRecord_Small.排温))), "0")
                 MoreEventRecord_Small(i).油压 = IIf(InData(tempDataIndex + enum_MoreEventRecord_Small.油压) = &H7FFF Or InData(tempDataIndex + enum_MoreEventRecord_Small.油压) = &H7FFE Or InData(tempDataIndex + enum_MoreEventRecord_Small.油压) = &HFFFF, 0, InData(tempDataIndex + enum_MoreEventRecord_Small.油压))
                 MoreEventRecord_Small(i).燃油位 = IIf(InData(tempDataIndex + enum_MoreEventRecord_Small.燃油位) = &H7FFF Or InData(tempDataIndex + enum_MoreEventRecord_Small.燃油位) = &H7FFE Or InData(tempDataIndex + enum_MoreEventRecord_Small.燃油位) = &HFFFF, 0, InData(tempDataIndex + enum_MoreEventRecord_Small.燃油位))
                 MoreEventRecord_Small(i).电池 = Format(IIf(InData(tempDataIndex + enum_MoreEventRecord_Small.电池) = &H7FFF Or InData(tempDataIndex + enum_MoreEventRecord_Small.电池) = &H7FFE Or InData(tempDataIndex + enum_MoreEventRecord_Small.电池) = &HFFFF, 0, InData(tempDataIndex + enum_MoreEventRecord_Small.电池)) / 10, "0.0")

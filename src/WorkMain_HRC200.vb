@@ -66,7 +66,7 @@ Module WorkMain_HRC200
                     End If
                 End If
                 If WriteBaudRate >= 0 Then
-                    If Common_HRC200.ReadWriteData(0, 6, Addr_Config_Module + Config_Module.波特率, CUShort(WriteBaudRate), 0, -1, 100) = True Then
+                    If Common_HRC200.ReadWriteData(0, 6, Addr_Config_Module + Config_Module.波特率, WriteBaudRate, 0, -1, 100) = True Then
                         WorkNum = 0
                         WriteBaudRate = -1
                     Else
@@ -74,7 +74,7 @@ Module WorkMain_HRC200
                     End If
                 End If
                 If WriteParity >= 0 Then
-                    If Common_HRC200.ReadWriteData(0, 6, Addr_Config_Module + Config_Module.奇偶校验位, CUShort(WriteParity), 0, -1, 100) = True Then
+                    If Common_HRC200.ReadWriteData(0, 6, Addr_Config_Module + Config_Module.奇偶校验位, WriteParity, 0, -1, 100) = True Then
                         WorkNum = 0
                         WriteParity = -1
                     Else
@@ -83,7 +83,7 @@ Module WorkMain_HRC200
                 End If
 
                 If WriteStopBit >= 0 Then
-                    If Common_HRC200.ReadWriteData(0, 6, Addr_Config_Module + Config_Module.停止位, CUShort(WriteStopBit), 0, -1, 100) = True Then
+                    If Common_HRC200.ReadWriteData(0, 6, Addr_Config_Module + Config_Module.停止位, WriteStopBit, 0, -1, 100) = True Then
                         WorkNum = 0
                         WriteStopBit = -1
                     Else
@@ -168,7 +168,7 @@ Module WorkMain_HRC200
                     ' The coil number is RemoteControl - 1, since 0 means no command. The value 0
                     ' is written only while RemoteControlFlag is 0. This case only ever sets the
                     ' flag to 1, so later commands write 65280 (0xFF00).
-                    If Common_HRC200.ReadWriteData(ModAddr, 5, CUShort(ComCmd.RemoteControl - 1), 0, 0, -1, 100) = False Then
+                    If Common_HRC200.ReadWriteData(ModAddr, 5, ComCmd.RemoteControl - 1, 0, 0, -1, 100) = False Then
                         ' RemoteControl is left set here, but the reset in Case 1 clears it, so
                         ' the command is not retried.
                         WorkNum = 0
@@ -176,7 +176,7 @@ Module WorkMain_HRC200
                     End If
 
                 Else
-                    If Common_HRC200.ReadWriteData(ModAddr, 5, CUShort(ComCmd.RemoteControl - 1), 65280, 0, -1, 100) = False Then
+                    If Common_HRC200.ReadWriteData(ModAddr, 5, ComCmd.RemoteControl - 1, 65280, 0, -1, 100) = False Then
                         WorkNum = 0
                         Exit Select
                     End If
@@ -229,7 +229,7 @@ Module WorkMain_HRC200
                 fr.Enabled = False
                 fr.Enabled = True
                 ReadValueFlag = False
-                frmMain.Text() = ModName & "  V" & Application.ProductVersion
+                frmMain.Text = ModName & "  V" & Application.ProductVersion
                 ReadOrNot = True
                 MsgBox(Common_HRC200.Info(info_Text.读取配置完成), vbInformation, Common_HRC200.Info(info_Text.提示))
             Case 6
