@@ -193,8 +193,6 @@ Module Mod_MoreEvent
             ' Any exception, including InData holding too few registers, returns False. Unlike
             ' ReadMoreEventlog_Big, no event is raised here.
             ReadMoreEventlog_Small = False
-        Finally
-
         End Try
     End Function
     ''' <summary>
